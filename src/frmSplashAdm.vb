@@ -31,7 +31,10 @@ Public Class frmSplashAdm
 
     Private Sub LaunchIt()
         Try
-            If AdminRunning() Then Exit Sub
+            If AdminRunning() Then
+                Me.Close()
+                Exit Sub
+            End If
         Catch ex As Exception
         End Try
 
@@ -43,11 +46,11 @@ Public Class frmSplashAdm
     End Sub
 
     Private Sub Launch()
-        Dim strPath As String = "C:\BrewPOS\BPA\BrewPOS Admin.exe"
+        Dim strPath As String = Path.Combine("C:\BrewPOS\BPA", "BrewPOS Admin.exe")
 
         If File.Exists(strPath) Then
             Try
-                Dim psi As New ProcessStartInfo("BrewPOS Admin.exe")
+                Dim psi As New ProcessStartInfo(Path.GetFullPath(strPath))
                 psi.WorkingDirectory = "C:\BrewPOS\BPA"
 
                 Process.Start(psi)
@@ -172,9 +175,9 @@ Public Class frmSplashAdm
 
             If Directory.Exists(bpa) Then
                 'copy settings file from old directory 
-                If File.Exists(bpa & "\" & settingsFileName) Then
+                If File.Exists(Path.Combine(bpa, settingsFileName)) Then
                     If File.Exists("C:\BrewPOS\" & settingsFileName) Then File.Delete("C:\BrewPOS\" & settingsFileName)
-                    File.Copy(bpa & "\" & settingsFileName, "C:\BrewPOS\" & settingsFileName)
+                    File.Copy(Path.Combine(bpa, settingsFileName), "C:\BrewPOS\" & settingsFileName)
                 End If
 
                 Dim R As String
@@ -185,7 +188,7 @@ Public Class frmSplashAdm
 
             ZipFile.ExtractToDirectory("C:\BrewPOS\bpa.zip", bpa)
             If File.Exists("C:\BrewPOS\" & settingsFileName) Then
-                File.Move("C:\BrewPOS\" & settingsFileName, bpa & "\" & settingsFileName)
+                File.Move("C:\BrewPOS\" & settingsFileName, Path.Combine(bpa, settingsFileName))
             End If
 
             Download = True
