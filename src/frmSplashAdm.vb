@@ -55,6 +55,7 @@ Public Class frmSplashAdm
 
                 Process.Start(psi)
             Catch ex As Exception
+                MsgBox(ex.Message)
             End Try
         End If
     End Sub
@@ -146,7 +147,7 @@ Public Class frmSplashAdm
             Dim x As DateTimeOffset? = blockBlob.Properties.LastModified
             Dim y As DateTimeOffset = x
             y = y.ToLocalTime
-            d = Format(y.DateTime, "MM/dd/yyyy hh:mm:ss tt")
+            d = Format(y.DateTime, "G")
         Catch ex As Exception
         End Try
 
@@ -183,6 +184,9 @@ Public Class frmSplashAdm
                 Dim R As String
                 For Each R In Directory.GetFiles(bpa)
                     File.Delete(R)
+                Next
+                For Each R In Directory.GetDirectories(bpa)
+                    Directory.Delete(R, True)
                 Next
             End If
 

@@ -35,13 +35,14 @@ Public Class SplashTests
         Dim zip = Path.Combine(dir, "published.zip")
         Using archive = ZipFile.Open(zip, ZipArchiveMode.Create)
             archive.CreateEntryFromFile(Path.Combine(bin, "BrewPOS Admin.exe"), "BrewPOS Admin.exe")
+            archive.CreateEntry("Data/readme.txt")
         End Using
         Blob().UploadFromFile(zip)
     End Sub
 
-    Private Sub RunSplash()
+    Private Sub RunSplash(Optional lang As String = "C.UTF-8")
         Dim psi As New ProcessStartInfo(Path.Combine(bin, "BPShellAdmin.exe")) With {.UseShellExecute = False, .WorkingDirectory = dir}
-        psi.EnvironmentVariables("LANG") = "C.UTF-8"
+        psi.EnvironmentVariables("LANG") = lang
         Using p = Process.Start(psi)
             Dim exited = p.WaitForExit(40000)
             If Not exited Then p.Kill()
@@ -62,11 +63,11 @@ Public Class SplashTests
     <Fact>
     Public Sub UpdatesAndLaunches()
         Publish()
-        RunSplash()
+        RunSplash("de_DE.UTF-8")
         Dim published = Blob()
         published.FetchAttributes()
         Assert.True(File.Exists(InBPA("BrewPOS Admin.exe")))
-        Assert.Equal(published.Properties.LastModified.Value.ToLocalTime().DateTime, CDate(File.ReadAllText(lastUpdated)))
+        Assert.Equal(published.Properties.LastModified.Value.ToLocalTime().DateTime, Date.Parse(File.ReadAllText(lastUpdated), New Globalization.CultureInfo("de-DE")))
         Assert.EndsWith("BrewPOS\BPA" & vbLf, File.ReadAllText(InBPA("admin.log")))
     End Sub
 
@@ -85,6 +86,7 @@ Public Class SplashTests
         File.WriteAllText(lastUpdated, "no date")
         RunSplash()
         Assert.False(File.Exists(InBPA("left.txt")), "an unreadable date did not update")
+        Assert.Equal("settings", File.ReadAllText(InBPA("BPSettings.bin")))
     End Sub
 
     <Fact>
