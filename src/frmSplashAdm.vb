@@ -6,7 +6,7 @@ Imports Microsoft.WindowsAzure.Storage.Blob
 
 Public Class frmSplashAdm
     Dim mKeys As New MyKeys
-    Private Sub Form1_Shown(sender As Object, e As EventArgs) Handles Me.Shown
+    Private Sub frmSplashAdm_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         Try
             mKeys = New MyKeys
             mKeys.SettingsPath = Path.Combine(Application.StartupPath, "Keys.xml")
