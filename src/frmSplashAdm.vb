@@ -144,10 +144,7 @@ Public Class frmSplashAdm
             blockBlob.FetchAttributes()
 
 
-            Dim x As DateTimeOffset? = blockBlob.Properties.LastModified
-            Dim y As DateTimeOffset = x
-            y = y.ToLocalTime
-            d = Format(y.DateTime, "G")
+            d = Format(blockBlob.Properties.LastModified.Value.ToLocalTime.DateTime, "G")
         Catch ex As Exception
         End Try
 
